@@ -134,7 +134,7 @@ Public Class DescifradorMensaje
             Dim pblnResultado As Boolean = False
 
             If objMensajeOriginal.CargaArchivo(plngResult) Then
-                Dim objMensajeDescifrado As IMensajeBase = Descifrar(objMensajeOriginal.MensajeBase, plngResult, ContenerdorllavePublica, pblnEliminarFirma, cual)
+                Dim objMensajeDescifrado As IMensajeBase = Descifrar(objMensajeOriginal.MensajeBase, plngResult, ContenerdorllavePublica, cual, pblnEliminarFirma)
                 If Not objMensajeDescifrado.Cifrado Then
                     objMensajeOriginal.MensajeBase = objMensajeDescifrado
                     objMensajeOriginal.RutaArchivo = pstrRutaDestino
@@ -177,7 +177,7 @@ Public Class DescifradorMensaje
             Dim pblnResultado As Boolean = False
 
             If objMensajeOriginal.CargaArchivoBinary(Mensaje, pblnResultado) Then
-                Dim objMensajeDescifrado As IMensajeBase = Descifrar(objMensajeOriginal.MensajeBase, plngResult, ContenerdorllavePublica, 0, cual)
+                Dim objMensajeDescifrado As IMensajeBase = Descifrar(objMensajeOriginal.MensajeBase, plngResult, ContenerdorllavePublica, cual, False)
                 If Not objMensajeDescifrado.Cifrado Then
                     pbytMensajeDescifrado = objMensajeDescifrado.BufferCompletoMensaje
                 End If
