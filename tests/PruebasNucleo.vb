@@ -179,11 +179,12 @@ Public Class PruebasCifradorAsimetrico
     End Sub
 
     <Fact>
-    Public Sub DescifrarConOtraLlaveDa105()
+    Public Sub DescifrarSinKeyPairDa105()
         Dim res As Long
         Dim c As New CifradorAsimetrico
-        Dim cifrado() As Byte = c.Cifrar({1}, c.GenerarLlavePublica(res), res, 1)
-        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() c.Descifrar(cifrado, "", res, 1))
+        Dim cifrado() As Byte = c.Cifrar({1}, c.CargarLlavePublicaContenedor("central", res), res, 0)
+        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\IDCertificateStorage", True).DeleteValue("KeyPair")
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() c.Descifrar(cifrado, "", res, 0))
         Assert.Contains("105: Error al descifrar", ex.Message)
         Assert.Equal(105L, res)
     End Sub
