@@ -100,7 +100,7 @@ Public Class DescifradorMensaje
             Dim pblnResultado As Boolean = False
 
             If objMensajeOriginal.CargaArchivo(plngResult) Then
-                Dim objMensajeDescifrado As IMensajeBase = Descifrar(objMensajeOriginal.MensajeBase, plngResult, ContenerdorllavePublica, pblnEliminarFirma)
+                Dim objMensajeDescifrado As IMensajeBase = Descifrar(objMensajeOriginal.MensajeBase, plngResult, ContenerdorllavePublica, 0, pblnEliminarFirma)
                 If Not objMensajeDescifrado.Cifrado Then
                     objMensajeOriginal.MensajeBase = objMensajeDescifrado
                     objMensajeOriginal.RutaArchivo = pstrRutaDestino
