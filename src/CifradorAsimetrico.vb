@@ -303,13 +303,8 @@ Public Class CifradorAsimetrico
 
                RaiseEvent InicioVerificacionFirma()
 
-               Dim clsCSParams As New CspParameters
-               Dim rk As Microsoft.Win32.RegistryKey
-               rk = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\IDCertificateStorage", False)
-
-               clsCSParams.KeyContainerName = rk.GetValue("KeyRingSucursal").ToString
-               clsCSParams.KeyNumber = 2
-               Dim prov As New RSACryptoServiceProvider(clsCSParams)
+               Dim prov As New RSACryptoServiceProvider()
+               prov.FromXmlString(pstrXMLLlavePublica)
                Dim arrBuffer() As Byte
 
                arrBuffer = pabBufferAVerificar.Cuerpo

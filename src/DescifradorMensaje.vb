@@ -281,6 +281,7 @@ Public Class DescifradorMensaje
             RaiseEvent InicioVerificacionFirma(objMensaje)
             objCifradorAsimetrico = New CifradorAsimetrico()
             objCspParams = New CspParameters()
+            objMensaje.BufferCompletoMensaje = pMensajeFirmado
             objMensaje.firma = pFirma
             objMensaje.Usuario = UserId
 
