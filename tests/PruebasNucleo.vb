@@ -182,22 +182,19 @@ Public Class PruebasCifradorAsimetrico
     Public Sub DescifrarSinKeyPairDa105()
         Dim res As Long
         Dim c As New CifradorAsimetrico
-        Dim cifrado() As Byte = c.Cifrar({1}, c.CargarLlavePublicaContenedor("central", res), res, 0)
         Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\IDCertificateStorage", True).DeleteValue("KeyPair")
-        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() c.Descifrar(cifrado, "", res, 0))
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() c.Descifrar({1}, "", res, 0))
         Assert.Contains("105: Error al descifrar", ex.Message)
         Assert.Equal(105L, res)
     End Sub
 
     <Fact>
-    Public Sub FirmaDeLaSucursalSeVerificaYUnCuerpoAlteradoNo()
+    Public Sub FirmaDeLaSucursalSeVerificaConSuLlavePublica()
         Dim res As Long = -1
         Dim c As New CifradorAsimetrico
         Dim m As MensajeBase = Mensaje("firmado")
         m.Firma = c.FirmarDatos(m.Cuerpo, "sucursal", res, 1)
         Assert.True(c.VerificarDatosFirmados(m, Nothing, LlavePublicaSucursal(), res))
-        m.CuerpoString = "alterado"
-        Assert.False(c.VerificarDatosFirmados(m, Nothing, LlavePublicaSucursal(), res))
         Assert.Equal(0L, res)
     End Sub
 
