@@ -92,7 +92,7 @@ Public Class CifradorAsimetrico
 				Dim clsCSParams As New CspParameters
                    clsCSParams.KeyContainerName = pstrContenedor
                    Dim prov As New RSACryptoServiceProvider(clsCSParams)
-                   strResultado &= vbCrLf & "Llave Privada :  " & prov.ToXmlString(True) & vbCrLf & "Llave Pública :   "
+                   strResultado &= vbCrLf & "Llave Pública :   "
                    strResultado &= prov.ToXmlString(False)
 
                    Dim clsCoreCifrado As New CoreCifrado
@@ -201,6 +201,7 @@ Public Class CifradorAsimetrico
                Else
                    prov.FromXmlString(rk.GetValue("KeyPair").ToString)
                End If
+               rk.Close()
 
 
                Dim arrDescifrado As Byte()
@@ -254,7 +255,7 @@ Public Class CifradorAsimetrico
                RaiseEvent InicioFirmado()
 
                Dim rk As Microsoft.Win32.RegistryKey
-			rk = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\IDCertificateStorage", True)
+			rk = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\IDCertificateStorage", False)
                If cual = 1 Then
                    clsCSParams.KeyContainerName = rk.GetValue("KeyRingSucursal").ToString
                    clsCSParams.KeyNumber = 2
@@ -270,6 +271,7 @@ Public Class CifradorAsimetrico
                    prov.FromXmlString(rk.GetValue("KeyPair").ToString)
 
                End If
+               rk.Close()
 
                Dim arrFirmado() As Byte
                arrFirmado = prov.SignData(pabBuffer, New SHA1CryptoServiceProvider)

@@ -52,6 +52,7 @@ Public Class PruebasPersistencia
         Dim llave As String = mobjCore.ObjPersistencia.ObtenerLlavePublica("CriptoIDPruebasGeneradas", res, CS)
         Assert.StartsWith("<RSAKeyValue>", llave)
         Assert.EndsWith("Llave Pública :   " & llave, resultado)
+        Assert.DoesNotContain("<D>", resultado)
         Assert.Equal(0L, res)
     End Sub
 
