@@ -96,6 +96,7 @@ Public Class CifradorMensaje
                 rsa2 = WSESimpleTCPDLL.CertUtil.GetCertPublicKey(objCertificado)
                 lobjMensajeCifrado.LlavePublicaDestinatario = rsa2.ToXmlString(False)
             End If
+            myKey.Close()
 
             ' Each step runs only while the code is still 0, so the first nonzero result stops the
             ' chain. Cifrado becomes True only when all four steps succeed.
@@ -149,7 +150,7 @@ Public Class CifradorMensaje
                     If plngResult = 0 Then
                         lobjMensajeCifrado.LlaveSimetrica = oCifradorAsimetrico.Cifrar(lobjMensajeCifrado.LlaveSimetrica, lobjMensajeCifrado.LlavePublicaDestinatario, plngResult, cual)
                         If plngResult = 0 Then
-                            lobjMensajeCifrado.IV = oCifradorAsimetrico.Cifrar(lobjMensajeCifrado.IV, lobjMensajeCifrado.LlavePublicaDestinatario, plngResult, 1)
+                            lobjMensajeCifrado.IV = oCifradorAsimetrico.Cifrar(lobjMensajeCifrado.IV, lobjMensajeCifrado.LlavePublicaDestinatario, plngResult, cual)
                             If plngResult = 0 Then
                                 lobjMensajeCifrado.Cifrado = True
                             End If
@@ -172,7 +173,7 @@ Public Class CifradorMensaje
     ''' </summary>
     Public Function Cifrar(ByVal pstrRutaOrigen As String, ByVal pstrRutaDestino As String, ByVal pstrDestinatario As String, ByVal plngResult As Long, ByVal lsCS As String, Optional ByVal pstrRemitente As String = "", Optional ByVal pblnBorraOrigen As Boolean = False) As Long
         Try
-            pstrRemitente = pstrDestinatario
+            If pstrRemitente = "" Then pstrRemitente = pstrDestinatario
             plngResult = 0
             RaiseEvent InicioCifradoArchivo(pstrRutaOrigen, pstrRutaDestino)
             Dim lobjMensajeBase As PMensajeBase = New PMensajeBase(pstrRutaOrigen)
@@ -190,7 +191,8 @@ Public Class CifradorMensaje
                 ' GuardaArchivo writes ciphertext to the new path.
                 lobjMensajeBase.MensajeBase.BufferCompletoMensaje = bytesMensajeCifrado
                 lobjMensajeBase.RutaArchivo = pstrRutaDestino
-                lblnResultado = lobjMensajeBase.GuardaArchivo(plngResult)
+                ' Saved only when every encryption step left the code at 0.
+                If plngResult = 0 Then lblnResultado = lobjMensajeBase.GuardaArchivo(plngResult)
                 ' The source file is deleted only after the destination has been saved.
                 If lblnResultado And pblnBorraOrigen Then
                     System.IO.File.Delete(pstrRutaOrigen)
@@ -209,7 +211,7 @@ Public Class CifradorMensaje
     ''' <summary>
     ''' Returns Nothing when CargaArchivoBinary rejects the buffer.
     ''' </summary>
-    Public Function CifrarByteArray(ByVal ArchivoOrigen() As Byte, ByVal pstrRemitente As String, ByVal pstrDestinatario As String, ByVal plngResult As Long, ByVal lsCS As String) As Byte()
+    Public Function CifrarByteArray(ByVal ArchivoOrigen() As Byte, ByVal pstrRemitente As String, ByVal pstrDestinatario As String, ByRef plngResult As Long, ByVal lsCS As String) As Byte()
 
         Dim mstrFuncName As String = "CifrarByteArray()"
 
@@ -224,7 +226,7 @@ Public Class CifradorMensaje
                 lobjMensajeBase.MensajeBase.Remitente = pstrRemitente
 
                 lobjMensajeCifrado = Cifrar(lobjMensajeBase.MensajeBase, plngResult, lsCS)
-
+                lblnResultado = (plngResult = 0)
             End If
 
             RaiseEvent FinCifradoArchivo("pstrRutaDestino", lblnResultado)
