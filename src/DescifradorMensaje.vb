@@ -89,7 +89,7 @@ Public Class DescifradorMensaje
 
     ''' <summary>
     ''' Returns the length of the decrypted buffer. The destination path is only stored on the
-    ''' object; no file is written here.
+    ''' object; no file is written here. Once the message decrypts, pblnBorraOrigen deletes the source.
     ''' </summary>
     Public Function CuentaBytesDescifrados(ByVal pstrRutaOrigen As String, ByVal pstrRutaDestino As String, ByRef plngResult As Long, ByVal ContenerdorllavePublica As String, Optional ByVal pblnEliminarFirma As Boolean = False, Optional ByVal pblnBorraOrigen As Boolean = False) As Integer
         Dim pbytMensajeDescifrado() As Byte
@@ -104,6 +104,7 @@ Public Class DescifradorMensaje
                 If Not objMensajeDescifrado.Cifrado Then
                     objMensajeOriginal.MensajeBase = objMensajeDescifrado
                     objMensajeOriginal.RutaArchivo = pstrRutaDestino
+                    pblnResultado = True
                     If pblnResultado And pblnBorraOrigen Then
                         IO.File.Delete(pstrRutaOrigen)
                     End If
@@ -111,12 +112,12 @@ Public Class DescifradorMensaje
                 End If
             End If
             RaiseEvent FinDescifradoArchivo(pstrRutaOrigen, pstrRutaDestino, pblnResultado)
+            Return pbytMensajeDescifrado.Length
         Catch ex As Exception
             plngResult = glng_ERR_DESCIFRANDO_MENSAJE_ARCHIVOS
             RaiseEvent FinDescifradoArchivo(pstrRutaOrigen, pstrRutaDestino, False)
             Throw Excepciones.ConstruyeExcepcion(mstrModName, "Descifrar()", ex, glng_ERR_DESCIFRANDO_MENSAJE_ARCHIVOS, pstrRutaOrigen, pstrRutaDestino)
         End Try
-        Return pbytMensajeDescifrado.Length
     End Function
 
 
@@ -286,9 +287,7 @@ Public Class DescifradorMensaje
             objMensaje.Usuario = UserId
 
             Dim regKey As RegistryKey
-            ' Opened with write access, so the process needs write permission on this HKLM key
-            ' even though only a value is read.
-            regKey = Registry.LocalMachine.OpenSubKey("Software\\IDCertificateStorage", True)
+            regKey = Registry.LocalMachine.OpenSubKey("Software\\IDCertificateStorage", False)
             Dim xmlPublic As String
             objCspParams.KeyContainerName = regKey.GetValue("KeyRing").ToString
             ' KeyNumber 2 picks the container's signature key pair, not its exchange pair.
@@ -297,6 +296,8 @@ Public Class DescifradorMensaje
             ' False exports only the public modulus and exponent, so no private material leaves
             ' the container.
             xmlPublic = rsaObtenidaKey.ToXmlString(False)
+            regKey.Close()
+            rsaObtenidaKey.Clear()
             If plngResult = 0 Then
                 pblnResultado = objCifradorAsimetrico.VerificarDatosFirmados(objMensaje, objMensaje.Firma, xmlPublic, plngResult)
                 ' A True result counts only if the verifier also left the code at 0.
@@ -325,12 +326,14 @@ Public Class DescifradorMensaje
             objCifradorAsimetrico = New CifradorAsimetrico()
             pMensaje.Usuario = UserId
             Dim regKey As RegistryKey
-            regKey = Registry.LocalMachine.OpenSubKey("Software\\IDCertificateStorage", True)
+            regKey = Registry.LocalMachine.OpenSubKey("Software\\IDCertificateStorage", False)
             Dim xmlPublic As String
             objCspParams.KeyContainerName = regKey.GetValue("KeyRingSucursal").ToString
             objCspParams.KeyNumber = 2
             Dim rsaObtenidaKey As RSA = New RSACryptoServiceProvider(objCspParams)
             xmlPublic = rsaObtenidaKey.ToXmlString(False)
+            regKey.Close()
+            rsaObtenidaKey.Clear()
             If plngResult = 0 Then
                 pblnResultado = objCifradorAsimetrico.VerificarDatosFirmados(pMensaje, pMensaje.Firma, xmlPublic, plngResult)
                 pblnResultado = pblnResultado And plngResult = 0

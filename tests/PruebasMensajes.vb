@@ -67,7 +67,8 @@ Public Class PruebasMensajes
         mobjCifrador.Firmar(origen, firmado, "central", "x", mlngRes, "sucursal", 0)
         mobjCifrador.Cifrar(firmado, cifrado, "central", "sucursal", LlaveCentral(), mlngRes, 0)
         Assert.True(Leer(File.ReadAllBytes(cifrado)).Firmado)
-        Assert.Equal(11, mobjDescifrador.CuentaBytesDescifrados(cifrado, Archivo("cuenta.bin"), mlngRes, "", True))
+        Assert.Equal(11, mobjDescifrador.CuentaBytesDescifrados(cifrado, Archivo("cuenta.bin"), mlngRes, "", True, True))
+        Assert.False(File.Exists(cifrado))
         Assert.Equal(0L, mlngRes)
     End Sub
 
