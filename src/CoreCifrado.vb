@@ -73,14 +73,12 @@ Public Class CoreCifrado
         End Try
     End Sub
 
-    ''' <summary>
-    ''' plngResult is not set here. On success it keeps whatever the storage call leaves in it; on
-    ''' failure only the wrapped exception carries 804.
-    ''' </summary>
     Public Sub CambioDestinatario(ByVal pstrNbDestinatario As String, ByVal pstrLlavePub As String, ByRef plngResult As Long, ByVal txtCS As String)
         Try
+            plngResult = 0
             ObjPersistenciaI.CambioDestinatario(pstrNbDestinatario, pstrLlavePub, plngResult, txtCS)
         Catch ex As Exception
+            plngResult = glng_ERR_CAMBIO_DESTINATARIO
             Throw Excepciones.ConstruyeExcepcion(mstrModName, "CambioDestinatario()", ex, glng_ERR_CAMBIO_DESTINATARIO, pstrNbDestinatario)
         End Try
     End Sub

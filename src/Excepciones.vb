@@ -55,7 +55,7 @@ Public Class Excepciones
     ''' <summary>
     ''' Appends each inner exception recursively. Exception.ToString already includes the inner
     ''' exception's text, so each inner exception appears again in its own section. A Nothing
-    ''' argument throws, and that error is wrapped below.
+    ''' argument gives an empty text.
     ''' </summary>
     Public Shared Function DevuelveStackExcepciones(ByVal exExcepcion As Exception) As String
         '***********************************************************************
@@ -64,6 +64,7 @@ Public Class Excepciones
         Dim strError As String
 
         Try
+            If exExcepcion Is Nothing Then Return ""
             strError = exExcepcion.ToString
             If exExcepcion.InnerException IsNot Nothing Then
                 strError &= vbNewLine & DevuelveStackExcepciones(exExcepcion.InnerException)

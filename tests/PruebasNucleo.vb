@@ -8,6 +8,8 @@ Public Class PruebasExcepciones
         Dim ex As Exception = Excepciones.ConstruyeExcepcion("Modulo", "Proc()", New IOException("causa"), 701, "ana")
         Assert.StartsWith("Modulo.Proc(): 701: Error al obtener la llave pública del destinatario ana.", ex.Message)
         Assert.Contains("causa", ex.Message)
+        Dim sinCausa As Exception = Excepciones.ConstruyeExcepcion("Modulo", "Proc()", Nothing, 701, "ana")
+        Assert.StartsWith("Modulo.Proc(): 701: Error al obtener la llave pública del destinatario ana.", sinCausa.Message)
     End Sub
 
     <Fact>
