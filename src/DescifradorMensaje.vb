@@ -49,24 +49,24 @@ Public Class DescifradorMensaje
     ''' with result code 0.
     ''' </summary>
     Public Function Descifrar(ByVal pMensaje As IMensajeBase, ByRef plngResult As Long, ByVal ContenerdorllavePublica As String, ByRef cual As Integer, Optional ByVal pblnEliminarFirma As Boolean = False) As IMensajeBase
-        Dim objMensajectado As IMensajeBase
-        objMensajectado = pMensaje.Clon(plngResult)
+        Dim objMensajeDescifrado As IMensajeBase
+        objMensajeDescifrado = pMensaje.Clon(plngResult)
         Try
             If plngResult = 0 Then
                 RaiseEvent InicioDescifrado(pMensaje)
-                If objMensajectado.Cifrado Then
+                If objMensajeDescifrado.Cifrado Then
                     Dim objCifradorSimetrico As New CifradorSimetrico
                     Dim objCifradorAsimetrico As New CifradorAsimetrico
                     ' The symmetric key and IV must be unwrapped with the private key container
                     ' before the body, because the symmetric step takes them in plain form. Each
                     ' step runs only if the previous one left the code at 0.
-                    objMensajectado.LlaveSimetrica = objCifradorAsimetrico.Descifrar(objMensajectado.LlaveSimetrica, ContenerdorllavePublica, plngResult, cual)
+                    objMensajeDescifrado.LlaveSimetrica = objCifradorAsimetrico.Descifrar(objMensajeDescifrado.LlaveSimetrica, ContenerdorllavePublica, plngResult, cual)
                     If plngResult = 0 Then
-                        objMensajectado.IV = objCifradorAsimetrico.Descifrar(objMensajectado.IV, ContenerdorllavePublica, plngResult, cual)
+                        objMensajeDescifrado.IV = objCifradorAsimetrico.Descifrar(objMensajeDescifrado.IV, ContenerdorllavePublica, plngResult, cual)
                         If plngResult = 0 Then
-                            objMensajectado.Cuerpo = objCifradorSimetrico.Descifrar(objMensajectado.Cuerpo, objMensajectado.LlaveSimetrica, objMensajectado.IV, plngResult)
+                            objMensajeDescifrado.Cuerpo = objCifradorSimetrico.Descifrar(objMensajeDescifrado.Cuerpo, objMensajeDescifrado.LlaveSimetrica, objMensajeDescifrado.IV, plngResult)
                             If plngResult = 0 Then
-                                objMensajectado.Cifrado = False
+                                objMensajeDescifrado.Cifrado = False
                             End If
                         End If
                     End If
@@ -74,15 +74,15 @@ Public Class DescifradorMensaje
                 ' This runs whatever the decryption outcome, and also for messages that were never
                 ' encrypted.
                 If pblnEliminarFirma Then
-                    objMensajectado.EliminarFirma(plngResult)
+                    objMensajeDescifrado.EliminarFirma(plngResult)
                 End If
             End If
             ' Success is reported to listeners as a result code of 0, not as the Cifrado flag.
-            RaiseEvent FinDescifrado(pMensaje, objMensajectado, plngResult = 0)
-            Return objMensajectado
+            RaiseEvent FinDescifrado(pMensaje, objMensajeDescifrado, plngResult = 0)
+            Return objMensajeDescifrado
         Catch ex As Exception
             plngResult = glng_ERR_DESCIFRANDO_MENSAJE
-            RaiseEvent FinDescifrado(pMensaje, objMensajectado, False)
+            RaiseEvent FinDescifrado(pMensaje, objMensajeDescifrado, False)
             Throw Excepciones.ConstruyeExcepcion(mstrModName, "Descifrar()", ex, glng_ERR_DESCIFRANDO_MENSAJE)
         End Try
     End Function
@@ -127,7 +127,6 @@ Public Class DescifradorMensaje
     ''' </summary>
     Public Function Descifrar(ByVal pstrRutaOrigen As String, ByVal pstrRutaDestino As String, ByRef plngResult As Long, ByVal ContenerdorllavePublica As String, ByRef cual As Integer, Optional ByVal pblnEliminarFirma As Boolean = False, Optional ByVal pblnBorraOrigen As Boolean = False) As Byte()
         Dim pbytMensajeDescifrado() As Byte
-        Dim pchrMensajeDescifrado() As Char
         Try
             plngResult = 0
             RaiseEvent InicioDescifradoArchivo(pstrRutaOrigen, pstrRutaDestino)
@@ -146,14 +145,6 @@ Public Class DescifradorMensaje
                         IO.File.Delete(pstrRutaOrigen)
                     End If
                     pbytMensajeDescifrado = objMensajeOriginal.MensajeBase.BufferCompletoMensaje
-                    Dim Long2 As Integer = pbytMensajeDescifrado.Length
-                    ReDim pchrMensajeDescifrado(Long2)
-
-                    'CONVERTIDOR A CHAR
-                    For az As Integer = 0 To Long2 - 1
-                        pchrMensajeDescifrado(az) = Chr(pbytMensajeDescifrado(az))
-                    Next
-
                 End If
             End If
             RaiseEvent FinDescifradoArchivo(pstrRutaOrigen, pstrRutaDestino, pblnResultado)
@@ -206,10 +197,10 @@ Public Class DescifradorMensaje
             Dim pblnResultado As Boolean = False
 
             If objMensajeOriginal.CargaArchivo(plngResult) Then
-                Dim objMensajeFuenteOriginal As IMensajeBase = QuitarFirma(objMensajeOriginal.MensajeBase, plngResult)
+                Dim objMensajeSinFirma As IMensajeBase = QuitarFirma(objMensajeOriginal.MensajeBase, plngResult)
                 ' The destination is written only once the clone no longer reports Firmado.
-                If Not objMensajeFuenteOriginal.Firmado Then
-                    objMensajeOriginal.MensajeBase = objMensajeFuenteOriginal
+                If Not objMensajeSinFirma.Firmado Then
+                    objMensajeOriginal.MensajeBase = objMensajeSinFirma
                     objMensajeOriginal.RutaArchivo = pstrRutaDestino
                     pblnResultado = objMensajeOriginal.GuardaArchivo(plngResult)
                 End If
@@ -233,9 +224,9 @@ Public Class DescifradorMensaje
             Dim objMensajeOriginal As New PMensajeBase("")
             Dim pblnResultado As Boolean = False
             If objMensajeOriginal.CargaArchivoBinary(Mensaje, pblnResultado) Then
-                Dim objMensajeFuenteOriginal As IMensajeBase = QuitarFirma(objMensajeOriginal.MensajeBase, plngResult)
-                If Not objMensajeFuenteOriginal.Firmado Then
-                    pMensajeSinFirma = objMensajeFuenteOriginal.BufferCompletoMensaje
+                Dim objMensajeSinFirma As IMensajeBase = QuitarFirma(objMensajeOriginal.MensajeBase, plngResult)
+                If Not objMensajeSinFirma.Firmado Then
+                    pMensajeSinFirma = objMensajeSinFirma.BufferCompletoMensaje
                 End If
             End If
             RaiseEvent FinDescifradoArchivo("pstrRutaOrigen", "pstrRutaDestino", pblnResultado)
