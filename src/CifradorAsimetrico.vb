@@ -191,7 +191,7 @@ Public Class CifradorAsimetrico
                If cual = 1 Then
 
                    clsCSParams.KeyContainerName = rk.GetValue("KeyRingSucursal").ToString
-				clsCSParams.KeyNumber = 2
+				clsCSParams.KeyNumber = KeyNumber.Signature
                Else
                    clsCSParams.Flags = CspProviderFlags.UseMachineKeyStore
                End If
@@ -258,7 +258,7 @@ Public Class CifradorAsimetrico
 			rk = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\IDCertificateStorage", False)
                If cual = 1 Then
                    clsCSParams.KeyContainerName = rk.GetValue("KeyRingSucursal").ToString
-                   clsCSParams.KeyNumber = 2
+                   clsCSParams.KeyNumber = KeyNumber.Signature
                Else
                    clsCSParams.Flags = CspProviderFlags.UseMachineKeyStore
                End If

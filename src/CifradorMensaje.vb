@@ -81,8 +81,8 @@ Public Class CifradorMensaje
             If lsCS = "1" Then
                 KeyTarget = "KeyRingSucursal"
                 cspParams.KeyContainerName = myKey.GetValue(KeyTarget).ToString
-                ' KeyNumber 2 selects the container's signature key pair, not its exchange pair.
-                cspParams.KeyNumber = 2
+                ' This selects the container's signature key pair, not its exchange pair.
+                cspParams.KeyNumber = System.Security.Cryptography.KeyNumber.Signature
 
                 rsa2 = New System.Security.Cryptography.RSACryptoServiceProvider(cspParams)
                 ' False exports only the public modulus and exponent, so no private material

@@ -281,8 +281,8 @@ Public Class DescifradorMensaje
             regKey = Registry.LocalMachine.OpenSubKey("Software\\IDCertificateStorage", False)
             Dim xmlPublic As String
             objCspParams.KeyContainerName = regKey.GetValue("KeyRing").ToString
-            ' KeyNumber 2 picks the container's signature key pair, not its exchange pair.
-            objCspParams.KeyNumber = 2
+            ' This picks the container's signature key pair, not its exchange pair.
+            objCspParams.KeyNumber = KeyNumber.Signature
             Dim rsaObtenidaKey As RSA = New RSACryptoServiceProvider(objCspParams)
             ' False exports only the public modulus and exponent, so no private material leaves
             ' the container.
@@ -320,7 +320,7 @@ Public Class DescifradorMensaje
             regKey = Registry.LocalMachine.OpenSubKey("Software\\IDCertificateStorage", False)
             Dim xmlPublic As String
             objCspParams.KeyContainerName = regKey.GetValue("KeyRingSucursal").ToString
-            objCspParams.KeyNumber = 2
+            objCspParams.KeyNumber = KeyNumber.Signature
             Dim rsaObtenidaKey As RSA = New RSACryptoServiceProvider(objCspParams)
             xmlPublic = rsaObtenidaKey.ToXmlString(False)
             regKey.Close()

@@ -26,7 +26,7 @@ Friend Module Ambiente
     End Sub
 
     Friend Function LlavePublicaSucursal() As String
-        Return New RSACryptoServiceProvider(New CspParameters With {.KeyContainerName = Sucursal, .KeyNumber = 2}).ToXmlString(False)
+        Return New RSACryptoServiceProvider(New CspParameters With {.KeyContainerName = Sucursal, .KeyNumber = KeyNumber.Signature}).ToXmlString(False)
     End Function
 
     Friend Function Mensaje(ByVal texto As String) As MensajeBase
