@@ -153,16 +153,14 @@ Public Class CifradorAsimetrico
        End Function
 
        Private Sub Escribe(ByVal Mensaje As String)
-           Dim PathFile2 As String = "d:\imagetest\MensajeWEB.txt"
+           Dim PathFile As String = "d:\imagetest\MensajeWEB.txt"
            Dim oFile As StreamWriter
            Try
                If Not Directory.Exists("d:\imagetest\") Then
                    Directory.CreateDirectory("d:\imagetest\")
                End If
-               oFile = New StreamWriter(PathFile2)
-               Dim texto As String
-               texto = Trim(Mensaje)
-               oFile.WriteLine(texto)
+               oFile = New StreamWriter(PathFile)
+               oFile.WriteLine(Trim(Mensaje))
                oFile.Close()
            Catch ex As Exception
                If oFile IsNot Nothing Then oFile.Close()
@@ -226,7 +224,6 @@ Public Class CifradorAsimetrico
            Try
                plngResult = 0
 
-               Dim strCadenaXMLLlavePublica As String = ""
                Dim cert As X509Certificate
                cert = X509Certificate.CreateFromCertFile("C:\certificados\syvirix.cer")
                Dim prov As RSACryptoServiceProvider

@@ -212,9 +212,6 @@ Public Class CifradorMensaje
     ''' Returns Nothing when CargaArchivoBinary rejects the buffer.
     ''' </summary>
     Public Function CifrarByteArray(ByVal ArchivoOrigen() As Byte, ByVal pstrRemitente As String, ByVal pstrDestinatario As String, ByRef plngResult As Long, ByVal lsCS As String) As Byte()
-
-        Dim mstrFuncName As String = "CifrarByteArray()"
-
         Try
             Dim lobjMensajeBase As PMensajeBase = New PMensajeBase("")
             Dim lblnResultado As Boolean = False
@@ -234,7 +231,7 @@ Public Class CifradorMensaje
         Catch ex As Exception
             plngResult = glng_ERR_CIFRANDO_MENSAJE_ARCHIVOS
             RaiseEvent FinCifradoArchivo("pstrRutaDestino", False)
-            Throw ConstruyeExcepcion(mstrModName, mstrFuncName, ex, glng_ERR_CIFRANDO_MENSAJE_ARCHIVOS, "pstrRutaOrigen", "pstrRutaDestino")
+            Throw ConstruyeExcepcion(mstrModName, "CifrarByteArray()", ex, glng_ERR_CIFRANDO_MENSAJE_ARCHIVOS, "pstrRutaOrigen", "pstrRutaDestino")
         End Try
     End Function
 

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Text
 Imports System.Security.Cryptography
 
 Public Class CifradorSimetrico
@@ -77,8 +76,6 @@ Public Function Descifrar(ByVal pabBuffer() As Byte, ByVal pabLlave() As Byte, B
     plngResult = 0
 
     RaiseEvent InicioDescifrado(pabBuffer, pabLlave, pabIV)
-
-    Dim rUTF8 As New UTF8Encoding
 
     rDES = New TripleDESCryptoServiceProvider()
     rDecryptor = rDES.CreateDecryptor(pabLlave, pabIV)
