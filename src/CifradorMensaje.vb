@@ -75,7 +75,7 @@ Public Class CifradorMensaje
             ' the Catch reports it as 301.
             Dim myKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\IDCertificateStorage", False)
             Dim KeyTarget As String
-            Dim rsa2 As System.Security.Cryptography.RSACryptoServiceProvider
+            Dim rsa As System.Security.Cryptography.RSACryptoServiceProvider
 
 
             If lsCS = "1" Then
@@ -84,17 +84,17 @@ Public Class CifradorMensaje
                 ' This selects the container's signature key pair, not its exchange pair.
                 cspParams.KeyNumber = System.Security.Cryptography.KeyNumber.Signature
 
-                rsa2 = New System.Security.Cryptography.RSACryptoServiceProvider(cspParams)
+                rsa = New System.Security.Cryptography.RSACryptoServiceProvider(cspParams)
                 ' False exports only the public modulus and exponent, so no private material
                 ' enters the message.
-                lobjMensajeCifrado.LlavePublicaDestinatario = rsa2.ToXmlString(False)
+                lobjMensajeCifrado.LlavePublicaDestinatario = rsa.ToXmlString(False)
             Else
 
 
                 KeyTarget = "KeyRingCentral"
                 Dim objCertificado As System.Security.Cryptography.X509Certificates.X509Certificate = System.Security.Cryptography.X509Certificates.X509Certificate.CreateFromCertFile(myKey.GetValue(KeyTarget).ToString)
-                rsa2 = WSESimpleTCPDLL.CertUtil.GetCertPublicKey(objCertificado)
-                lobjMensajeCifrado.LlavePublicaDestinatario = rsa2.ToXmlString(False)
+                rsa = WSESimpleTCPDLL.CertUtil.GetCertPublicKey(objCertificado)
+                lobjMensajeCifrado.LlavePublicaDestinatario = rsa.ToXmlString(False)
             End If
             myKey.Close()
 

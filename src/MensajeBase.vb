@@ -313,13 +313,13 @@ Public Class MensajeBase
             '**********************************************************************
             'Calcula la longitud de mstr_ID_MENSAJE
             '**********************************************************************
-            Dim moEncoding As UTF8Encoding
+            Dim oEncoding As UTF8Encoding
 
-            moEncoding = New UTF8Encoding
+            oEncoding = New UTF8Encoding
 
             ' Byte count of the marker in UTF-8. The marker is plain ASCII, so this equals its
             ' character count, 19.
-            Return moEncoding.GetBytes(mstr_ID_MENSAJE).Length
+            Return oEncoding.GetBytes(mstr_ID_MENSAJE).Length
 
         End Get
     End Property
@@ -333,11 +333,11 @@ Public Class MensajeBase
             '**********************************************************************
             'Calcula la longitud de mstr_Destinatario
             '**********************************************************************
-            Dim moEncoding As UTF8Encoding
+            Dim oEncoding As UTF8Encoding
 
             If mstrDestinatario IsNot Nothing Then
-                moEncoding = New UTF8Encoding
-                Return moEncoding.GetBytes(mstrDestinatario).Length
+                oEncoding = New UTF8Encoding
+                Return oEncoding.GetBytes(mstrDestinatario).Length
             Else
                 Return 0
             End If
@@ -349,11 +349,11 @@ Public Class MensajeBase
             '**********************************************************************
             'Calcula la longitud de mstr_Remitente
             '**********************************************************************
-            Dim moEncoding As UTF8Encoding
+            Dim oEncoding As UTF8Encoding
 
             If mstrRemitente IsNot Nothing Then
-                moEncoding = New UTF8Encoding
-                Return moEncoding.GetBytes(mstrRemitente).Length
+                oEncoding = New UTF8Encoding
+                Return oEncoding.GetBytes(mstrRemitente).Length
             Else
                 Return 0
             End If
