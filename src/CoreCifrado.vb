@@ -17,7 +17,7 @@ Public Class CoreCifrado
 	Public Const glng_ERR_CARGANDO_CERTIFICADOS As Long = glng_ERR_BASE + 5
 
     Private mobjPersistencia As IPersistencia
-    Private ObjPersistenciaI As New Persistencia
+    Private mobjPersistenciaPropia As New Persistencia
     ''' <summary>
     ''' The reads and the deletion go through this property, which stays Nothing until a caller
     ''' assigns it. Without it, the resulting exception is wrapped and rethrown with that method's
@@ -56,7 +56,7 @@ Public Class CoreCifrado
     Public Sub AltaDestinatario(ByVal pstrNbDestinatario As String, ByVal pstrLlavePub As String, ByRef plngResult As Long, ByVal txtCS As String)
         Try
             plngResult = 0
-            ObjPersistenciaI.AltaDestinatario(pstrNbDestinatario, pstrLlavePub, plngResult, txtCS)
+            mobjPersistenciaPropia.AltaDestinatario(pstrNbDestinatario, pstrLlavePub, plngResult, txtCS)
         Catch ex As Exception
             plngResult = glng_ERR_ALTA_DESTINATARIO
             Throw Excepciones.ConstruyeExcepcion(mstrModName, "AltaDestinatario()", ex, glng_ERR_ALTA_DESTINATARIO, pstrNbDestinatario)
@@ -76,7 +76,7 @@ Public Class CoreCifrado
     Public Sub CambioDestinatario(ByVal pstrNbDestinatario As String, ByVal pstrLlavePub As String, ByRef plngResult As Long, ByVal txtCS As String)
         Try
             plngResult = 0
-            ObjPersistenciaI.CambioDestinatario(pstrNbDestinatario, pstrLlavePub, plngResult, txtCS)
+            mobjPersistenciaPropia.CambioDestinatario(pstrNbDestinatario, pstrLlavePub, plngResult, txtCS)
         Catch ex As Exception
             plngResult = glng_ERR_CAMBIO_DESTINATARIO
             Throw Excepciones.ConstruyeExcepcion(mstrModName, "CambioDestinatario()", ex, glng_ERR_CAMBIO_DESTINATARIO, pstrNbDestinatario)
